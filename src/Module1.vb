@@ -39,6 +39,10 @@ Partial Module Module1
     Public r11 As New ADODB.Recordset
     Public xcocode As String
     Public fcust As Integer
+    ''' <summary>
+    ''' The licence record sa_pass read last.
+    ''' </summary>
+    Public dfile As Nrec_
 
     <STAThread()>
     Sub Main()
@@ -50,7 +54,7 @@ Partial Module Module1
             Dim f11f As Short = FreeFile()
             Dim f11_sa As Short
             Try
-                FileOpen(f11f, " D:\stk\bian3.FIL", OpenMode.Random, , OpenShare.Shared, Len(f11_sa))
+                FileOpen(f11f, "D:\stk\bian3.FIL", OpenMode.Random, , OpenShare.Shared, Len(f11_sa))
                 FileGet(f11f, f11_sa, 1)
                 FileClose(f11f)
                 sss = f11_sa
@@ -180,7 +184,7 @@ Partial Module Module1
 
             write_log("mdi >>>>> 4")
             write_log((CStr(sss)))
-            If prg = 0 Then
+            If sss = 0 Then
                 ' When coded is null or 0, the stored pass is used as is. Otherwise it goes
                 ' through get_pass.
                 If IsDBNull(rn.Fields("coded").Value) OrElse rn.Fields("coded").Value = 0 Then
@@ -320,7 +324,6 @@ L0:
 
         Dim r4 As String
 
-        Dim dfile As New Nrec_
         ' The file number is sss plus one, padded to three digits. For example, sss = 4 gives
         ' "005".
         Dim r2 As String = Right("000" & Trim(Str(xnum + 1)), 3)
