@@ -12,8 +12,9 @@ Module Harness
     Private ReadOnly Root As String = Path.GetFullPath(Path.Combine(TestDir, "..", "..", "..", "..", ".."))
     Private ReadOnly Config As String = Path.GetFileName(Path.GetDirectoryName(TestDir))
 
-    ''' <summary>What one run left: its log, the cash_rep rows (Nothing without the table) and the service's state.</summary>
+    ''' <summary>What one run left: its exit code, log, the cash_rep rows (Nothing without the table) and the service's state.</summary>
     Public Class Result
+        Public ExitCode As Integer
         Public Log As String
         Public Rows As DataTable
         Public Service As JObject
@@ -90,14 +91,16 @@ Module Harness
         listener.Stop()
         Dim state As String = Path.Combine(work, "service.json")
         Dim serviceExe As String = Path.Combine(Root, "stubs", "ReportsService", "bin", Config, "net48", "ReportsService.exe")
+        Dim exitCode As Integer
         Using service As Process = Start("""" & serviceExe & """ " & port & " """ & state & """", work, port)
             service.StandardOutput.ReadLine()
             Dim program As Process = Start("""" & Path.Combine(bin, "cashreport.exe") & """", work, port)
             Assert.True(program.WaitForExit(180000), "cashreport did not end")
+            exitCode = program.ExitCode
             service.Kill()
         End Using
 
-        Dim r As New Result With {
+        Dim r As New Result With {.ExitCode = exitCode,
             .Log = File.ReadAllText(Path.Combine(bin, "logs", "cas_rep_Log.txt")),
             .Service = If(File.Exists(state), JObject.Parse(File.ReadAllText(state)), New JObject())}
         Try

@@ -66,6 +66,7 @@ Public Class RuleTests
         Dim r As Result = Run(NewDatabase(), 0, password:="wrong")
         Dim lines() As String = r.Log.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Assert.StartsWith("cash_rep ", lines.Last())
+        Assert.Equal(0, r.ExitCode)
         Assert.DoesNotContain("mdi >>>>> 6", r.Log)
         Assert.Null(r.Rows)
     End Sub
