@@ -26,7 +26,6 @@ Namespace ADODB
         End Sub
 
         Public Sub Close()
-            If table Is Nothing Then Throw New InvalidOperationException("Operation is not allowed when the object is closed.")
             table = Nothing
             pending = Nothing
         End Sub
@@ -44,7 +43,6 @@ Namespace ADODB
         End Property
 
         Public Sub MoveNext()
-            If EOF Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
             pos += 1
         End Sub
 

@@ -31,63 +31,33 @@ Public Class ReportTests
         Return cs
     End Function
 
-    ''' <summary>Both tills have their row and the service got it; the window is the last shift.</summary>
-    Private Sub AssertRows(ByVal r As Result, ByVal report As Short, ByVal count As Integer)
+    ''' <summary>
+    ''' Each till has its row and the service got it, with the last shift as window; till 1's
+    ''' opening balance (607 = salary1 100 + 500 + 7, or 547 from copen 40 in dist_rep), its sales
+    ''' inside (200.25) and its closing balance (opening + 200.25 + 25 - 12) stand in the figures
+    ''' the report numbers them. Only report 0 decodes a coded password.
+    ''' </summary>
+    <Theory>
+    <InlineData(0, 26, False, 23, 607.0, 26, 820.25)>
+    <InlineData(2, 27, True, 26, 607.0, 27, 820.25)>
+    <InlineData(3, 25, False, 24, 607.0, 25, 820.25)>
+    <InlineData(15, 25, False, 24, 547.0, 25, 760.25)>
+    Public Sub ReportRowPerTill(ByVal report As Short, ByVal count As Integer, ByVal coded As Boolean, ByVal opening As Integer, ByVal openingValue As Double, ByVal closing As Integer, ByVal closingValue As Double)
+        Dim r As Result = Run(Shop(coded), report)
         Assert.Equal(2, r.Rows.Rows.Count)
         For Each row As DataRow In r.Rows.Rows
             Assert.Equal(#8/1/2026 8:00:00 AM#, row("d_from"))
             Assert.Equal(#8/1/2026 4:00:00 PM#, row("d_to"))
-            Assert.Equal(12.0F, row("ccode"))
-            Assert.Equal(34.0F, row("cocode"))
+            Assert.Equal({12.0F, 34.0F}, {row("ccode"), row("cocode")})
             AssertSent(r, row, count, report)
         Next
+        Dim t1 As DataRow = Till(r, 1)
+        Assert.Equal(CDec(openingValue), Fig(t1, opening))
+        Assert.Equal(200.25D, Fig(t1, 3))
+        Assert.Equal(CDec(closingValue), Fig(t1, closing))
+        Assert.Equal(120D, Fig(Till(r, 2), closing))
+        Assert.Equal(If(coded, Encode("secret"), "plain-pass"), CStr(r.Service("companies")("34")("pcs")("7")("xnew_s")))
         Assert.StartsWith("done", r.Log.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Last())
-    End Sub
-
-    <Fact>
-    Public Sub Report0_PhRep()
-        Dim r As Result = Run(Shop(False), 0)
-        AssertRows(r, 0, 26)
-        Dim t1 As DataRow = Till(r, 1)
-        Assert.Equal(607D, Fig(t1, 23))
-        Assert.Equal(200.25D, Fig(t1, 3))
-        Assert.Equal(820.25D, Fig(t1, 26))
-        Assert.Equal(120D, Fig(Till(r, 2), 26))
-        Assert.Equal("plain-pass", CStr(r.Service("companies")("34")("pcs")("7")("xnew_s")))
-    End Sub
-
-    <Fact>
-    Public Sub Report2_CloRep()
-        Dim r As Result = Run(Shop(True), 2)
-        AssertRows(r, 2, 27)
-        Dim t1 As DataRow = Till(r, 1)
-        Assert.Equal(607D, Fig(t1, 26))
-        Assert.Equal(200.25D, Fig(t1, 3))
-        Assert.Equal(820.25D, Fig(t1, 27))
-        Assert.Equal(120D, Fig(Till(r, 2), 27))
-        Assert.Equal(Encode("secret"), CStr(r.Service("companies")("34")("pcs")("7")("xnew_s")))
-    End Sub
-
-    <Fact>
-    Public Sub Report3_PerfRep()
-        Dim r As Result = Run(Shop(False), 3)
-        AssertRows(r, 3, 25)
-        Dim t1 As DataRow = Till(r, 1)
-        Assert.Equal(607D, Fig(t1, 24))
-        Assert.Equal(200.25D, Fig(t1, 3))
-        Assert.Equal(820.25D, Fig(t1, 25))
-        Assert.Equal(120D, Fig(Till(r, 2), 25))
-    End Sub
-
-    <Fact>
-    Public Sub Report15_DistRep()
-        Dim r As Result = Run(Shop(False), 15)
-        AssertRows(r, 15, 25)
-        Dim t1 As DataRow = Till(r, 1)
-        Assert.Equal(547D, Fig(t1, 24))
-        Assert.Equal(200.25D, Fig(t1, 3))
-        Assert.Equal(760.25D, Fig(t1, 25))
-        Assert.Equal(120D, Fig(Till(r, 2), 25))
     End Sub
 
     <Fact>
