@@ -1,8 +1,6 @@
 ' Stand-in for ADO's Connection (COM, not to be had here): opens the program's SQLOLEDB
 ' connection string on PostgreSQL and runs its T-SQL there. stubs/sqlserver.sql teaches the
 ' database the T-SQL it can learn; the rest is rewritten here.
-Imports System.Text.RegularExpressions
-
 Namespace ADODB
     Public Enum CursorTypeEnum
         adOpenDynamic = 2

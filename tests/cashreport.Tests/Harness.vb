@@ -1,7 +1,3 @@
-Imports System.Diagnostics
-Imports System.Net
-Imports System.Net.Sockets
-
 ''' <summary>
 ''' Starts cashreport.exe as a user does: a working folder with the D:/stk settings and the licence
 ''' record, a fresh PostgreSQL database, the reports service stand-in, MONO_IOMAP and http_proxy.
