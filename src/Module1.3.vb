@@ -169,8 +169,8 @@ Partial Module Module1
                     xrec.Fields("val9").Value = Format(IIf(IsDBNull(irec.Fields("xs").Value), 0, irec.Fields("xs").Value), "0.00")
                     xrec.Fields("val21").Value = Format(IIf(IsDBNull(irec.Fields("xs").Value), 0, irec.Fields("xs").Value), "0.00")
                 Else
-                    If IsDBNull(irec.Fields("xs").Value) < 0 Then
-                        xrec.Fields("val21").Value = Format(IIf(IsDBNull(irec.Fields("xs").Value), 0, irec.Fields("xs").Value), "0.00")
+                    If irec.Fields("xs").Value < 0 Then
+                        xrec.Fields("val21").Value = Format(IIf(IsDBNull(irec.Fields("xs").Value), 0, Math.Abs(irec.Fields("xs").Value)), "0.00")
                         xrec.Fields("val9").Value = "0.00"
                     Else
                         xrec.Fields("val9").Value = Format(IIf(IsDBNull(irec.Fields("xs").Value), 0, irec.Fields("xs").Value), "0.00")

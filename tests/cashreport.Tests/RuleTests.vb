@@ -32,7 +32,8 @@ Public Class RuleTests
 
     ''' <summary>
     ''' The shift's mor_les sum is split by sign: ph_rep puts a surplus in val10 and a shortage, as
-    ''' its size, in val20; clo_rep puts a surplus in val9 and a shortage, with its sign, in val22.
+    ''' its size, in val20; clo_rep puts a surplus in val9 and a shortage, with its sign, in val22;
+    ''' dist_rep puts a surplus in val9 and a shortage, as its size, in val21.
     ''' </summary>
     <Fact>
     Public Sub MorLesSplitBySign()
@@ -51,6 +52,9 @@ Public Class RuleTests
         r = Run(cs, 2)
         Assert.Equal({0D, -5.5D}, {Fig(Till(r, 1), 9), Fig(Till(r, 1), 22)})
         Assert.Equal({3D, 0D}, {Fig(Till(r, 2), 9), Fig(Till(r, 2), 22)})
+        r = Run(cs, 15)
+        Assert.Equal({0D, 5.5D}, {Fig(Till(r, 1), 9), Fig(Till(r, 1), 21)})
+        Assert.Equal({3D, 0D}, {Fig(Till(r, 2), 9), Fig(Till(r, 2), 21)})
     End Sub
 
     <Fact>
