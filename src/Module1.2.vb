@@ -52,8 +52,8 @@ Partial Module Module1
 
                     xdate1 = Format(r11.Fields("s_date").Value, "yyyy/MM/dd HH:mm:ss")
                     ' A shift with a null e_date runs to the end of today. Otherwise e_date is
-                    ' used as read from the row, without the formatting applied to s_date.
-                    xdate2 = IIf(IsDBNull(r11.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") & " 23:59:59", r11.Fields("e_date").Value)
+                    ' formatted as s_date is.
+                    xdate2 = If(IsDBNull(r11.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") & " 23:59:59", Format(r11.Fields("e_date").Value, "yyyy/MM/dd HH:mm:ss"))
                 End If
                 ' r11 is reused for every query below. Each Open must be matched by a Close before
                 ' the next one.

@@ -47,7 +47,7 @@ Partial Module Module1
                     irec.MoveLast()
                     xs_str = Format(irec.Fields("s_date").Value, "yyyy/MM/dd HH:mm:ss")
                     ' A shift with no e_date is treated as running to the end of today.
-                    xs_end = IIf(IsDBNull(irec.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") & " 23:59:59", irec.Fields("e_date").Value)
+                    xs_end = If(IsDBNull(irec.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") & " 23:59:59", Format(irec.Fields("e_date").Value, "yyyy/MM/dd HH:mm:ss"))
                 End If
                 irec.Close()
                 'رصيد سابق

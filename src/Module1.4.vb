@@ -46,7 +46,7 @@ Partial Module Module1
                     d_from = Format(xx3.Fields("s_date").Value, "yyyy/MM/dd HH:mm:ss")
                     ' A shift with no end date is treated as still open, and its window closes at
                     ' the end of today.
-                    d_to = IIf(IsDBNull(xx3.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") & " 23:59:59", xx3.Fields("e_date").Value)
+                    d_to = If(IsDBNull(xx3.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") & " 23:59:59", Format(xx3.Fields("e_date").Value, "yyyy/MM/dd HH:mm:ss"))
                 End If
 
                 ' The recordset must be closed before it can be reopened for the next query. Every

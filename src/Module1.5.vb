@@ -48,7 +48,7 @@ Partial Module Module1
                     dfrom = Format(rs1.Fields("s_date").Value, "yyyy/MM/dd HH:mm:ss")
                     ' A shift with no e_date is still open, so its window runs to the end of
                     ' today.
-                    dto = IIf(IsDBNull(rs1.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") & " 23:59:59", rs1.Fields("e_date").Value)
+                    dto = If(IsDBNull(rs1.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") & " 23:59:59", Format(rs1.Fields("e_date").Value, "yyyy/MM/dd HH:mm:ss"))
 
                 End If
 

@@ -246,7 +246,7 @@ Module Module2
                         rs.MoveLast()
                         dFrom = Format(rs.Fields("s_date").Value, "yyyy/MM/dd HH:mm:ss")
                         ' An open shift (NULL e_date) ends at 23:59:59 today.
-                        dTo = CStr(IIf(IsDBNull(rs.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") + " 23:59:59", rs.Fields("e_date").Value))
+                        dTo = CStr(If(IsDBNull(rs.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") + " 23:59:59", Format(rs.Fields("e_date").Value, "yyyy/MM/dd HH:mm:ss")))
                     End If
                     rs.Close()
                     ' rs is reused, so each Open must follow the previous Close.

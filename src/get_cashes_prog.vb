@@ -237,7 +237,7 @@ Module get_cashes_prog
                 Else
                     rs3.MoveLast()
                     s_date = Format(rs3.Fields("s_date").Value, "yyyy/MM/dd HH:mm:ss")
-                    e_date = IIf(IsDBNull(rs3.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") & " 23:59:59", rs3.Fields("e_date").Value)
+                    e_date = If(IsDBNull(rs3.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") & " 23:59:59", Format(rs3.Fields("e_date").Value, "yyyy/MM/dd HH:mm:ss"))
                 End If
                 rs3.Close()
                 With rs3
@@ -486,7 +486,7 @@ Module get_cashes_prog
                 Else
                     rs3.MoveLast()
                     s_date = Format(rs3.Fields("s_date").Value, "yyyy/MM/dd HH:mm:ss")
-                    e_date = IIf(IsDBNull(rs3.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") & " 23:59:59", rs3.Fields("e_date").Value)
+                    e_date = If(IsDBNull(rs3.Fields("e_date").Value), Format(Now.Date, "yyyy/MM/dd") & " 23:59:59", Format(rs3.Fields("e_date").Value, "yyyy/MM/dd HH:mm:ss"))
                 End If
                 rs3.Close()
                 With rs3

@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Starts cashreport.exe as a user does: a working folder with the D:/stk settings and the licence
-''' record, a fresh PostgreSQL database, the reports service stand-in, MONO_IOMAP and http_proxy.
+''' record, a fresh PostgreSQL database, the reports service stand-in, MONO_IOMAP and http_proxy,
+''' in a culture that writes dates day first (en_GB).
 ''' </summary>
 Module Harness
     Public Const SaPassword As String = "test-sa-2026"
@@ -115,6 +116,7 @@ Module Harness
         Dim info As New ProcessStartInfo("mono", args) With {.UseShellExecute = False, .WorkingDirectory = work, .RedirectStandardOutput = True}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         info.EnvironmentVariables("http_proxy") = "http://127.0.0.1:" & port
+        info.EnvironmentVariables("LANG") = "en_GB.UTF-8"
         Return Process.Start(info)
     End Function
 
