@@ -110,10 +110,10 @@ Partial Module Module1
                     .Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_from & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & xcash & " And stcode = " & xstcode, db)
                     xtot += Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
                     .Close()
-                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & xstcode & " and cach_t.cash_nf = " & xcash & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:01:01') as datetime)<='" & d_from & "')", db)
+                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & xstcode & " and cach_t.cash_nf = " & xcash & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_from & "')", db)
                     xtot -= Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
                     .Close()
-                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & xstcode & " and cach_t.cash_nt =" & xcash & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:01:01') as datetime)<='" & d_from & "')", db)
+                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & xstcode & " and cach_t.cash_nt =" & xcash & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_from & "')", db)
                     xtot += Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
                     .Close()
                     .Open("SELECT Sum(case when [type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end ) AS Expr2 From in_out WHERE cast(convert(varchar,in_out.date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_from & "' and cash_n = " & xcash & " And stcode = " & xstcode, db)
@@ -205,15 +205,15 @@ Partial Module Module1
                     .Close()
                     .Open("select sum(aml) as xs from mor_les where ptype = " & xcash & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & d_from & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_to & "') and stcode = " & xstcode, db)
                     ' The sign of the mor_les total decides where it goes. A positive total
-                    ' becomes val9 with val22 = 0, and a negative total becomes val22, keeping its
-                    ' minus sign, with val9 = 0. A null or zero total sets both to 0.
+                    ' becomes val9 with val22 = 0, and a negative total becomes val22 as its size,
+                    ' with val9 = 0. A null or zero total sets both to 0.
                     If IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value) = 0 Then
                         xx!val9 = Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
                         xx!val22 = Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
                     Else
                         If IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value) < 0 Then
 
-                            xx!val22 = Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
+                            xx!val22 = Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, Math.Abs(xx3.Fields("xs").Value)), "0.00")
                             xx!val9 = 0
                         Else
                             xx!val9 = Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
@@ -222,17 +222,17 @@ Partial Module Module1
                         End If
                     End If
                     .Close()
-                    ' Net cash is cash sales less all deductions, for example 1000 - (100 + 20 +
-                    ' 30 + 0 + 50 + 0) = 800. It must run after every component field has been set
-                    ' by the queries above.
-                    xx!val10 = Format(xx!val3 - (xx!val4 + xx!val5 + xx!val6 + xx!val7 + xx!val8 + xx!val9), "0.00")
+                    ' Net cash is cash sales less all deductions plus the surplus, for example 1000 -
+                    ' (100 + 20 + 30 + 0 + 50) + 0 = 800. It must run after every component field has
+                    ' been set by the queries above.
+                    xx!val10 = Format(xx!val3 - (xx!val4 + xx!val5 + xx!val6 + xx!val7 + xx!val8) + xx!val9, "0.00")
                     ' Total deposits are net cash plus receipts, transfers in, bank transfers in,
                     ' personal deposits and bonuses. For example 800 + 150 + 0 + 50 + 0 + 0 =
                     ' 1000.
                     xx!val16 = Format(xx!val10 + xx!val11 + xx!val12 + xx!val13 + xx!val14 + xx!val15, "0.00")
                     ' Total outgoings add payments, transfers out, bank transfers, expenses,
-                    ' withdrawals, shortage and cancelled bonuses. val22 enters with whatever sign
-                    ' it was given above.
+                    ' withdrawals, shortage and cancelled bonuses. val22 enters as the shortage's
+                    ' size.
                     xx!val24 = Format(xx!val17 + xx!val18 + xx!val19 + xx!val20 + xx!val21 + xx!val22 + xx!val23, "0.00")
                     ' With deposits of 1000 and outgoings of 300, val25 is 700.
                     xx!val25 = Format(xx!val16 - xx!val24, "0.00")

@@ -73,25 +73,25 @@ Partial Module Module1
                 rs1.Close()
 
                 ' These opening queries use the same filters as the shift queries for val3 to
-                ' val8, and every result is added to xtot.
+                ' val8, with the signs val10 gives them: val3 adds and val4 to val8 subtract.
                 rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
-                xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
+                xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 rs1.Open("select sum(disboun) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
-                xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
+                xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 rs1.Open("select sum(disboun) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
-                xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
+                xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
-                xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
+                xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 1 Or ctype = 2) and vcode = -1  ", db)
-                xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
+                xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 ' a1 sums ptype 1 and a2 sums ptype 2. This is the same split used for val16 and
@@ -99,12 +99,12 @@ Partial Module Module1
                 rs1.Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' ) and cash_n = " & ii & " And stcode = " & i, db)
 
                 xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("A2").Value), 0, rs1.Fields("A2").Value), "0.00")
-                xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("A1").Value), 0, rs1.Fields("A1").Value), "0.00")
+                xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("A1").Value), 0, rs1.Fields("A1").Value), "0.00")
                 rs1.Close()
 
                 rs1.Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & ii & " And stcode = " & i, db)
 
-                xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
+                xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 rs1.Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & ii & " And stcode = " & i, db)
@@ -115,7 +115,7 @@ Partial Module Module1
 
                 rs1.Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & i & " and cach_t.cash_nf = " & ii & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "')", db)
 
-                xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
+                xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 rs1.Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & i & " and cach_t.cash_nt =" & ii & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "')", db)
@@ -124,11 +124,11 @@ Partial Module Module1
 
                 '------------------------- ايداعات
                 rs1.Open("SELECT Sum(case when [type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end ) AS Expr2 From in_out WHERE cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and cash_n = " & ii & " And stcode = " & i, db)
-                xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("expr1").Value), 0, rs1.Fields("expr1").Value) + IIf(IsDBNull(rs1.Fields("expr2").Value), 0, rs1.Fields("expr2").Value), "0.00")
+                xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("expr1").Value), 0, rs1.Fields("expr1").Value) - IIf(IsDBNull(rs1.Fields("expr2").Value), 0, rs1.Fields("expr2").Value), "0.00")
                 rs1.Close()
 
                 rs1.Open(" select sum(value) as xs from dailyexp where (cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "') and cash_n = " & ii & " And stcode = " & i, db)
-                xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
+                xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 ' mor_les compares its date column directly, with no time_ part, and uses a strict
@@ -245,23 +245,24 @@ Partial Module Module1
 
                 rs1.Open("select sum(aml) as xs from mor_les where ptype = " & ii & " and date ='" & dfrom & "' and stcode = " & i, db)
                 ' Stock-count differences come only from mor_les rows whose date equals the shift
-                ' start, and a null sum is treated as 0. A nonzero sum counts as True in this If.
-                If IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value) Then
+                ' start, and a null sum is treated as 0. A surplus goes to val9 and a shortage, as
+                ' its size, to val21.
+                If IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value) = 0 Then
                     rsv.Fields("val9").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                     rsv.Fields("val21").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 Else
                     If IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value) < 0 Then
-                        rsv.Fields("val21").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
+                        rsv.Fields("val21").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, Math.Abs(rs1.Fields("xs").Value)), "0.00")
                         rsv.Fields("val9").Value = "0.00"
                     Else
                         rsv.Fields("val9").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
-                        rsv.Fields("val21").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
+                        rsv.Fields("val21").Value = "0.00"
                     End If
                 End If
                 rs1.Close()
 
                 '-------------------------------------------
-                rsv.Fields("val10").Value = Format(((rsv.Fields("val3").Value - rsv.Fields("val4").Value + rsv.Fields("val5").Value + rsv.Fields("val6").Value + rsv.Fields("val7").Value + rsv.Fields("val8").Value + rsv.Fields("val9").Value)), "0.00")
+                rsv.Fields("val10").Value = Format(((rsv.Fields("val3").Value - (rsv.Fields("val4").Value + rsv.Fields("val5").Value + rsv.Fields("val6").Value + rsv.Fields("val7").Value + rsv.Fields("val8").Value) + rsv.Fields("val9").Value)), "0.00")
                 ' val15 = val10 + val11 + val12 + val13 + val14. For example, 100 + 20 + 0 + 30 +
                 ' 5 = 155.
                 rsv.Fields("val15").Value = Format(((rsv.Fields("val10").Value + rsv.Fields("val11").Value + rsv.Fields("val12").Value + rsv.Fields("val13").Value + rsv.Fields("val14").Value)), "0.00")

@@ -6,9 +6,10 @@
 Public Class ReportTests
     ''' <summary>
     ''' One store with two tills, each with a closed last shift 2026-08-01 08:00-16:00. Till 1:
-    ''' salary1 100, copen 40, an earlier shift; sales of 500 the day before, 7 exactly at the shift
-    ''' start (opening balance only), 200.25 inside and 999 after; inside it a deposit (in_out type1
-    ''' 1) of 25 and an expense of 12. Till 2: a sale of 120 inside. The first user's pass is
+    ''' salary1 100, copen 40, an earlier shift; the day before, sales of 500, a stype 1 sale of 50
+    ''' (20 of it disboun) and an expense of 3; sales of 7 exactly at the shift start (opening
+    ''' balance only), 200.25 inside and 999 after; inside it a cash return of 10, a deposit (in_out
+    ''' type1 1) of 25 and an expense of 12. Till 2: a sale of 120 inside. The first user's pass is
     ''' stored coded or plain.
     ''' </summary>
     Private Function Shop(ByVal coded As Boolean) As String
@@ -26,6 +27,9 @@ Public Class ReportTests
         For i As Integer = 0 To sales.GetUpperBound(0)
             Insert(cs, "sales", 1, sales(i, 0), sales(i, 1), sales(i, 2), 0, -1, 0, 0, sales(i, 3), 0D, 0D)
         Next
+        Insert(cs, "sales", 1, 1, #7/31/2026#, #10:30:00 AM#, 0, -1, 1, 0, 50D, 20D, 0D)
+        Insert(cs, "dailyexp", 1, 1, #7/31/2026#, #11:00:00 AM#, 0, 3D)
+        Insert(cs, "sales", 1, 1, #8/1/2026#, #11:30:00 AM#, 2, -1, 0, 0, 10D, 0D, 0D)
         Insert(cs, "in_out", 1, 1, #8/1/2026#, #12:00:00 PM#, 1, 25D)
         Insert(cs, "dailyexp", 1, 1, #8/1/2026#, #1:00:00 PM#, 0, 12D)
         Return cs
@@ -33,15 +37,16 @@ Public Class ReportTests
 
     ''' <summary>
     ''' Each till has its row and the service got it, with the last shift as window; till 1's
-    ''' opening balance (607 = salary1 100 + 500 + 7, or 547 from copen 40 in dist_rep), its sales
-    ''' inside (200.25) and its closing balance (opening + 200.25 + 25 - 12) stand in the figures
-    ''' the report numbers them. Only report 0 decodes a coded password.
+    ''' opening balance (salary1 100, or copen 40 in dist_rep, + 500 + 7 - 3 and the part of the
+    ''' stype 1 sale the report takes as cash: 20 in ph_rep, 30 in clo_rep, none in perf_rep and
+    ''' dist_rep), its sales inside (200.25) and its closing balance (opening + 200.25 - 10 + 25 -
+    ''' 12) stand in the figures the report numbers them. Only report 0 decodes a coded password.
     ''' </summary>
     <Theory>
-    <InlineData(0, 26, False, 23, 607.0, 26, 820.25)>
-    <InlineData(2, 27, True, 26, 607.0, 27, 820.25)>
-    <InlineData(3, 25, False, 24, 607.0, 25, 820.25)>
-    <InlineData(15, 25, False, 24, 547.0, 25, 760.25)>
+    <InlineData(0, 26, False, 23, 624.0, 26, 827.25)>
+    <InlineData(2, 27, True, 26, 634.0, 27, 837.25)>
+    <InlineData(3, 25, False, 24, 604.0, 25, 807.25)>
+    <InlineData(15, 25, False, 24, 544.0, 25, 747.25)>
     Public Sub ReportRowPerTill(ByVal report As Short, ByVal count As Integer, ByVal coded As Boolean, ByVal opening As Integer, ByVal openingValue As Double, ByVal closing As Integer, ByVal closingValue As Double)
         Dim r As Result = Run(Shop(coded), report)
         Assert.Equal(2, r.Rows.Rows.Count)

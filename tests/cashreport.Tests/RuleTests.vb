@@ -31,9 +31,10 @@ Public Class RuleTests
     End Sub
 
     ''' <summary>
-    ''' The shift's mor_les sum is split by sign: ph_rep puts a surplus in val10 and a shortage, as
-    ''' its size, in val20; clo_rep puts a surplus in val9 and a shortage, with its sign, in val22;
-    ''' dist_rep puts a surplus in val9 and a shortage, as its size, in val21.
+    ''' The shift's mor_les sum is split by sign into a surplus and a shortage, as its size (ph_rep
+    ''' val10 and val20, clo_rep val9 and val22, dist_rep and perf_rep val9 and val21), and enters
+    ''' the closing balance with its sign. perf_rep takes the rows dated at the shift start, so the
+    ''' shifts start at midnight.
     ''' </summary>
     <Fact>
     Public Sub MorLesSplitBySign()
@@ -42,19 +43,17 @@ Public Class RuleTests
         Insert(cs, "users", 1, "pass", 0)
         For Each till As Integer In {1, 2}
             Insert(cs, "cash", till, "Till " & till, 1, 0D, 0D)
-            Insert(cs, "shift", till, 1, till, 1, #8/1/2026 8:00:00 AM#, #8/1/2026 4:00:00 PM#)
+            Insert(cs, "shift", till, 1, till, 1, #8/1/2026#, #8/1/2026 4:00:00 PM#)
         Next
         Insert(cs, "mor_les", 1, 1, #8/1/2026#, #10:00:00 AM#, -5.5D)
         Insert(cs, "mor_les", 1, 2, #8/1/2026#, #10:00:00 AM#, 3D)
-        Dim r As Result = Run(cs, 0)
-        Assert.Equal({0D, 5.5D}, {Fig(Till(r, 1), 10), Fig(Till(r, 1), 20)})
-        Assert.Equal({3D, 0D}, {Fig(Till(r, 2), 10), Fig(Till(r, 2), 20)})
-        r = Run(cs, 2)
-        Assert.Equal({0D, -5.5D}, {Fig(Till(r, 1), 9), Fig(Till(r, 1), 22)})
-        Assert.Equal({3D, 0D}, {Fig(Till(r, 2), 9), Fig(Till(r, 2), 22)})
-        r = Run(cs, 15)
-        Assert.Equal({0D, 5.5D}, {Fig(Till(r, 1), 9), Fig(Till(r, 1), 21)})
-        Assert.Equal({3D, 0D}, {Fig(Till(r, 2), 9), Fig(Till(r, 2), 21)})
+        ' report, surplus, shortage, closing balance
+        Dim c As Integer(,) = {{0, 10, 20, 26}, {2, 9, 22, 27}, {15, 9, 21, 25}, {3, 9, 21, 25}}
+        For i As Integer = 0 To c.GetUpperBound(0)
+            Dim r As Result = Run(cs, CShort(c(i, 0)))
+            Assert.Equal({0D, 5.5D, -5.5D}, {Fig(Till(r, 1), c(i, 1)), Fig(Till(r, 1), c(i, 2)), Fig(Till(r, 1), c(i, 3))})
+            Assert.Equal({3D, 0D, 3D}, {Fig(Till(r, 2), c(i, 1)), Fig(Till(r, 2), c(i, 2)), Fig(Till(r, 2), c(i, 3))})
+        Next
     End Sub
 
     <Fact>
