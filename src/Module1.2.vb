@@ -224,7 +224,7 @@ Partial Module Module1
                     .Open("select sum(ptot) as xs from sales where ptype = " & xmach_no &
                  " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & xdate1 & " ' and " &
                           "cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & xdate2 & "') " &
-                          "and stcode = " & xst_c & " and (ctype = 1 Or ctype = 2) and vcode <> -1  ", db)
+                          "and stcode = " & xst_c & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
                     xr1.Fields("val2").Value = (Format(IIf(IsDBNull(r11.Fields("xs").Value), 0, r11.Fields("xs").Value), "0.00"))
                     .Close()
 

@@ -76,7 +76,7 @@ Partial Module Module1
                 irec.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & xs_str & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
                 exc -= Format(IIf(IsDBNull(irec.Fields("xs").Value), 0, irec.Fields("xs").Value), "0.00")
                 irec.Close()
-                irec.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & xs_str & "' and stcode = " & stcode & " and (ctype = 1 Or ctype = 2) and vcode = -1  ", db)
+                irec.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & xs_str & "' and stcode = " & stcode & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
                 exc -= Format(IIf(IsDBNull(irec.Fields("xs").Value), 0, irec.Fields("xs").Value), "0.00")
                 irec.Close()
                 ' ptype 2 adds (as val11 does in the shift) and ptype 1 subtracts (as val16).
@@ -119,7 +119,7 @@ Partial Module Module1
                 ' the same store-wide figures. No derived total uses them.
                 xrec.Fields("val1").Value = Format(IIf(IsDBNull(irec.Fields("xs").Value), 0, irec.Fields("xs").Value), "0.00")
                 irec.Close()
-                irec.Open("select sum(ptot) as xs from sales where  cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & xs_str & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & xs_end & "' and stcode = " & stcode & " and (ctype = 1 Or ctype = 2) and vcode <> -1  ", db)
+                irec.Open("select sum(ptot) as xs from sales where  cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & xs_str & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & xs_end & "' and stcode = " & stcode & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
                 xrec.Fields("val2").Value = Format(IIf(IsDBNull(irec.Fields("xs").Value), 0, irec.Fields("xs").Value), "0.00")
                 irec.Close()
                 irec.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & xs_str & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & xs_end & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1  ", db)
@@ -137,7 +137,7 @@ Partial Module Module1
                 irec.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & xs_str & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & xs_end & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
                 xrec.Fields("val7").Value = Format(IIf(IsDBNull(irec.Fields("xs").Value), 0, irec.Fields("xs").Value), "0.00")
                 irec.Close()
-                irec.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & xs_str & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & xs_end & "' and stcode = " & stcode & " and (ctype = 1 Or ctype = 2) and vcode = -1  ", db)
+                irec.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & xs_str & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & xs_end & "' and stcode = " & stcode & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
                 xrec.Fields("val8").Value = Format(IIf(IsDBNull(irec.Fields("xs").Value), 0, irec.Fields("xs").Value), "0.00")
                 irec.Close()
                 irec.Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & xs_str & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & xs_end & "' and cash_n = " & cash_c & " And stcode = " & stcode, db)

@@ -95,7 +95,7 @@ Partial Module Module1
                     xtot -= Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
                     .Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & xcash & " and (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_from & "') and stcode = " & xstcode & " and (ctype = 1 Or ctype = 2) and vcode = -1  ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & xcash & " and (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_from & "') and stcode = " & xstcode & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
                     xtot -= Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
                     .Close()
                     .Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:01') as datetime)<='" & d_from & "') and cash_n = " & xcash & " And stcode = " & xstcode, db)
@@ -142,7 +142,7 @@ Partial Module Module1
 
                     xx!val1 = Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
                     .Close()
-                    .Open("select sum(ptot) as xs from sales where ptype = " & xcash & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & d_from & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_to & "') and stcode = " & xstcode & " and (ctype = 1 Or ctype = 2) and vcode <> -1  ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & xcash & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & d_from & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_to & "') and stcode = " & xstcode & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
                     xx!val2 = Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
                     .Close()
                     .Open("select sum(ptot) as xs from sales where ptype = " & xcash & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & d_from & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_to & "') and stcode = " & xstcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 ", db)
@@ -170,7 +170,7 @@ Partial Module Module1
                     .Open("select sum(ptot) as xs from sales where ptype = " & xcash & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & d_from & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_to & "') and stcode = " & xstcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
                     xx!val7 = Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
                     .Close()
-                    .Open("select sum(ptot) as xs from sales where ptype = " & xcash & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & d_from & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_to & "') and stcode = " & xstcode & " and (ctype = 1 Or ctype = 2) and vcode = -1  ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & xcash & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & d_from & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & d_to & "') and stcode = " & xstcode & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
                     xx!val8 = Format(IIf(IsDBNull(xx3.Fields("xs").Value), 0, xx3.Fields("xs").Value), "0.00")
                     .Close()
                     .Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:01') as datetime)>'" & d_from & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:01') as datetime)<='" & d_to & "') and cash_n = " & xcash & " And stcode = " & xstcode, db)

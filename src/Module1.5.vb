@@ -90,7 +90,7 @@ Partial Module Module1
                 xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 1 Or ctype = 2) and vcode = -1  ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
                 xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
@@ -150,7 +150,7 @@ Partial Module Module1
 
                 rs1.Close()
 
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & i & " and (ctype = 1 Or ctype = 2) and vcode <> -1  ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & i & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
 
                 rsv.Fields("val2").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 
@@ -186,7 +186,7 @@ Partial Module Module1
 
                 rs1.Close()
 
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & i & " and (ctype = 1 Or ctype = 2) and vcode = -1  ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & i & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
 
                 rsv.Fields("val8").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 

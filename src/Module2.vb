@@ -329,7 +329,7 @@ Module Module2
                         ' val1 and val2 cover vcode <> -1 sales. Neither enters any total below.
                         rsRep.Fields("val1").Value = Format(IIf(IsDBNull(rs.Fields("xs").Value), 0, rs.Fields("xs").Value), "0.00")
                         .Close()
-                        .Open("select sum(ptot) as xs from sales where ptype = " & cashNo & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dFrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dTo & "') and stcode = " & stCode & " and (ctype = 1 Or ctype = 2) and vcode <> -1  ", db)
+                        .Open("select sum(ptot) as xs from sales where ptype = " & cashNo & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dFrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dTo & "') and stcode = " & stCode & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
                         rsRep.Fields("val2").Value = Format(IIf(IsDBNull(rs.Fields("xs").Value), 0, rs.Fields("xs").Value), "0.00")
                         .Close()
                         .Open("select sum(ptot) as xs from sales where ptype = " & cashNo & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dFrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dTo & "') and stcode = " & stCode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype <> 1", db)

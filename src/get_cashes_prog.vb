@@ -274,7 +274,7 @@ Module get_cashes_prog
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΠΙΣΤΗ
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 1 Or ctype = 2) and vcode = -1  ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΠΙΣΤΕΣ ΕΠΙΣΤΡΟΦΕΣ
                     rs3.Close()
 
@@ -333,7 +333,7 @@ Module get_cashes_prog
 
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where  cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode & " and (ctype = 1 Or ctype = 2) and vcode <> -1  ", db)
+                    .Open("select sum(ptot) as xs from sales where  cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
                     rs.Fields("val2").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΕΠΙΣΤΡΟΦΕΣ
                     rs3.Close()
 
@@ -357,7 +357,7 @@ Module get_cashes_prog
                     rs.Fields("val7").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΠΙΣΤΗ 
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode & " and (ctype = 1 Or ctype = 2) and vcode = -1  ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
                     rs.Fields("val8").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΠΙΣΤΕΣ ΕΠΙΣΤΡΟΦΕΣ
 
                     rs3.Close()
@@ -583,7 +583,7 @@ Module get_cashes_prog
 
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 1 Or ctype = 2) and vcode <> -1  ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
                     rs.Fields("val2").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΕΠΙΣΤΡΟΦΕΣ
                     rs3.Close()
 

@@ -8,9 +8,9 @@ Public Class ReportTests
     ''' One store with two tills, each with a closed last shift 2026-08-01 08:00-16:00. Till 1:
     ''' salary1 100, copen 40, an earlier shift; the day before, sales of 500, a stype 1 sale of 50
     ''' (20 of it disboun) and an expense of 3; sales of 7 exactly at the shift start (opening
-    ''' balance only), 200.25 inside and 999 after; inside it a cash return of 10, a deposit (in_out
-    ''' type1 1) of 25 and an expense of 12. Till 2: a sale of 120 inside. The first user's pass is
-    ''' stored coded or plain.
+    ''' balance only), 200.25 inside and 999 after; inside it a cash return of 10, a credit return
+    ''' (vcode 7) of 15, both ctype 3, a deposit (in_out type1 1) of 25 and an expense of 12. Till 2:
+    ''' a sale of 120 inside. The first user's pass is stored coded or plain.
     ''' </summary>
     Private Function Shop(ByVal coded As Boolean) As String
         Dim cs As String = NewDatabase()
@@ -29,7 +29,8 @@ Public Class ReportTests
         Next
         Insert(cs, "sales", 1, 1, #7/31/2026#, #10:30:00 AM#, 0, -1, 1, 0, 50D, 20D, 0D)
         Insert(cs, "dailyexp", 1, 1, #7/31/2026#, #11:00:00 AM#, 0, 3D)
-        Insert(cs, "sales", 1, 1, #8/1/2026#, #11:30:00 AM#, 2, -1, 0, 0, 10D, 0D, 0D)
+        Insert(cs, "sales", 1, 1, #8/1/2026#, #11:30:00 AM#, 3, -1, 0, 0, 10D, 0D, 0D)
+        Insert(cs, "sales", 1, 1, #8/1/2026#, #11:45:00 AM#, 3, 7, 0, 0, 15D, 0D, 0D)
         Insert(cs, "in_out", 1, 1, #8/1/2026#, #12:00:00 PM#, 1, 25D)
         Insert(cs, "dailyexp", 1, 1, #8/1/2026#, #1:00:00 PM#, 0, 12D)
         Return cs
@@ -39,8 +40,9 @@ Public Class ReportTests
     ''' Each till has its row and the service got it, with the last shift as window; till 1's
     ''' opening balance (salary1 100, or copen 40 in dist_rep, + 500 + 7 - 3 and the part of the
     ''' stype 1 sale the report takes as cash: 20 in ph_rep, 30 in clo_rep, none in perf_rep and
-    ''' dist_rep), its sales inside (200.25) and its closing balance (opening + 200.25 - 10 + 25 -
-    ''' 12) stand in the figures the report numbers them. Only report 0 decodes a coded password.
+    ''' dist_rep), its sales (200.25) and credit returns (15) inside and its closing balance (opening
+    ''' + 200.25 - 10 + 25 - 12) stand in the figures the report numbers them. Only report 0 decodes
+    ''' a coded password.
     ''' </summary>
     <Theory>
     <InlineData(0, 26, False, 23, 624.0, 26, 827.25)>
@@ -59,6 +61,7 @@ Public Class ReportTests
         Dim t1 As DataRow = Till(r, 1)
         Assert.Equal(CDec(openingValue), Fig(t1, opening))
         Assert.Equal(200.25D, Fig(t1, 3))
+        Assert.Equal(15D, Fig(t1, 2))
         Assert.Equal(CDec(closingValue), Fig(t1, closing))
         Assert.Equal(120D, Fig(Till(r, 2), closing))
         Assert.Equal(If(coded, Encode("secret"), "plain-pass"), CStr(r.Service("companies")("34")("pcs")("7")("xnew_s")))
