@@ -285,6 +285,8 @@ Partial Module Module1
             ' Closed after the inner loop, so xrec2 can be reopened for the next store.
             xrec2.Close()
         Loop
+        prec.Close()
+        xrec.Close()
 
     End Sub
 

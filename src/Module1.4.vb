@@ -324,6 +324,8 @@ Partial Module Module1
             ' xx2 is closed after each store's registers so it can be reopened for the next store.
             xx2.Close()
         Loop
+        xx1.Close()
+        xx.Close()
     End Sub
 
 End Module

@@ -363,6 +363,8 @@ skip:
             ' registers.
             rssl.Close()
         Loop
+        rscr.Close()
+        rsv.Close()
     End Sub
 
 

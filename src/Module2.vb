@@ -347,7 +347,7 @@ Module Module2
                         rsRep.Fields("val9").Value = Format(IIf(IsDBNull(rs.Fields("xs").Value), 0, rs.Fields("xs").Value), "0.00")
                         .Close()
                         .Open("select sum(disboun) as xs from sales where ptype = " & cashNo & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dFrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dTo & "') and stcode = " & stCode & " and (ctype = 3 Or ctype = 2) and vcode = -1 and stype = 3 ", db)
-                        rsRep.Fields("val6").Value = Format(rsRep.Fields("val6").Value - IIf(IsDBNull(rs.Fields("xs").Value), 0, rs.Fields("xs").Value), "0.00")
+                        rsRep.Fields("val6").Value = Format(IIf(IsDBNull(rsRep.Fields("val6").Value), 0, rsRep.Fields("val6").Value) - IIf(IsDBNull(rs.Fields("xs").Value), 0, rs.Fields("xs").Value), "0.00")
                         .Close()
                         .Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dFrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dTo & "') and cash_n = " & cashNo & " And stcode = " & stCode, db)
                         rsRep.Fields("val12").Value = Format(IIf(IsDBNull(rs.Fields("A2").Value), 0, rs.Fields("A2").Value), "0.00")
@@ -396,7 +396,7 @@ Module Module2
                         write_log("10")
 
                         ' totals
-                        rsRep.Fields("val11").Value = Format(rsRep.Fields("val3").Value + rsRep.Fields("val4").Value + rsRep.Fields("val8").Value - (rsRep.Fields("val4").Value + rsRep.Fields("val5").Value + rsRep.Fields("val6").Value + rsRep.Fields("val7").Value + rsRep.Fields("val9").Value) + rsRep.Fields("val10").Value, "0.00")
+                        rsRep.Fields("val11").Value = Format(rsRep.Fields("val3").Value + rsRep.Fields("val4").Value + IIf(IsDBNull(rsRep.Fields("val8").Value), 0, rsRep.Fields("val8").Value) - (rsRep.Fields("val4").Value + IIf(IsDBNull(rsRep.Fields("val5").Value), 0, rsRep.Fields("val5").Value) + rsRep.Fields("val6").Value + IIf(IsDBNull(rsRep.Fields("val7").Value), 0, rsRep.Fields("val7").Value) + rsRep.Fields("val9").Value) + rsRep.Fields("val10").Value, "0.00")
                         ' Shift inflows: val11 plus val12 to val15.
                         rsRep.Fields("val16").Value = Format(rsRep.Fields("val11").Value + rsRep.Fields("val12").Value + rsRep.Fields("val13").Value + rsRep.Fields("val14").Value + rsRep.Fields("val15").Value, "0.00")
                         ' Shift outflows: val17 to val20.

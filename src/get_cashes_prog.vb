@@ -401,8 +401,8 @@ Module get_cashes_prog
                         rs.Fields("val9").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00")
                         rs.Fields("val21").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00")
                     Else
-                        If IsDBNull(rs3.Fields("xs").Value) < 0 Then
-                            rs.Fields("val21").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00")
+                        If rs3.Fields("xs").Value < 0 Then
+                            rs.Fields("val21").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, Math.Abs(rs3.Fields("xs").Value)), "0.00")
                             rs.Fields("val9").Value = "0.00"
                         Else
                             rs.Fields("val9").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00")
@@ -451,6 +451,8 @@ Module get_cashes_prog
             ' for the next store. Opening a recordset that is already open fails.
             rs2.Close()
         End While
+        rs1.Close()
+        rs.Close()
     End Sub
     ''' <summary>
     ''' This does the same per-store, per-register pass as dist_rep with different formulas and
@@ -731,6 +733,8 @@ Module get_cashes_prog
 
             rs2.Close()
         End While
+        rs1.Close()
+        rs.Close()
     End Sub
     ''' <summary>
     ''' This appends msg with the current time to logs\cas_rep_Log.txt, creating the folder and the
