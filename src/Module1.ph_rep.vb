@@ -1,11 +1,4 @@
-Imports System.Runtime.InteropServices.Marshal
 Imports ADODB
-Imports System.Drawing.Printing
-Imports vb = Microsoft.VisualBasic
-Imports System.Circular.Progress
-Imports System.Reflection
-Imports Newtonsoft.Json
-Imports System.Math
 
 Partial Module Module1
 

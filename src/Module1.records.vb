@@ -1,8 +1,3 @@
-Imports ADODB
-Imports System.Security.Cryptography
-Imports Newtonsoft.Json
-Imports System.Net.Mail
-
 Partial Module Module1
 
     ''' <summary>
