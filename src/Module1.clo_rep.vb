@@ -19,9 +19,9 @@ Partial Module Module1
         Dim xstcode As Integer
         Dim xcash As Integer
         xx1.Open("select * from stocks", db)
-        ' Cursor type 2 and lock type 3 make this recordset updatable for AddNew/Update. The other
-        ' recordsets are opened with defaults and only read.
-        xx.Open("select * from cash_rep ", db, 2, 3)
+        ' A dynamic cursor with optimistic locking makes this recordset updatable for AddNew/Update.
+        ' The other recordsets are opened with defaults and only read.
+        xx.Open("select * from cash_rep ", db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         Do While Not xx1.EOF
             xstcode = xx1.Fields("code").Value
             xx2.Open("select * from cash where stcode = " & xstcode, db)

@@ -22,9 +22,9 @@ Partial Module Module1
 
         prec.Open("select * from stocks", db)
 
-        ' Cursor type 2 and lock type 3 make this recordset updatable, which AddNew and Update
-        ' need.
-        xrec.Open("select * from cash_rep ", db, 2, 3)
+        ' A dynamic cursor with optimistic locking makes this recordset updatable, which AddNew and
+        ' Update need.
+        xrec.Open("select * from cash_rep ", db, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
 
         Do Until prec.EOF
             stcode = prec.Fields("code").Value

@@ -20,9 +20,9 @@ Partial Module Module1
         Dim i, ii As Integer
         Dim dfrom, dto As String
         Dim xtot As Double
-        ' Cursor type 2 with lock type 3 (optimistic) lets this recordset take AddNew and Update.
+        ' A dynamic cursor with optimistic locking lets this recordset take AddNew and Update.
         ' The other recordsets are opened read-only.
-        rsv.Open("select * from cash_rep ", db, 2, 3)
+        rsv.Open("select * from cash_rep ", db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         Dim hh As Integer
         Do While Not rscr.EOF
 

@@ -120,7 +120,7 @@ Partial Module Module1
             write_log("mdi >>>>> 4")
             db = New ADODB.Connection
             ' Client-side cursors are used, and a timeout of 0 lets commands run without limit.
-            db.CursorLocation = 3 'adUseClient
+            db.CursorLocation = ADODB.CursorLocationEnum.adUseClient
             db.CommandTimeout = 0
             xsqlserver = Trim(xsqlserver)
             write_log("mdi >>>>> 5")
@@ -175,12 +175,11 @@ Partial Module Module1
             db.Execute("delete from cash_rep where ccode = " & fcust & " and cocode = " & xcocode)
             write_log("mdi >>>>> 4")
 
-            ' Cursor type 2 is keyset and lock type 3 is optimistic, so rows can be added through
-            ' this recordset.
-            xr1.Open("select * from cash_rep ", db, 2, 3)
+            ' A dynamic cursor with optimistic locking lets rows be added through this recordset.
+            xr1.Open("select * from cash_rep ", db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
 
             ' Only the user with the lowest code is read.
-            rn.Open("SELECT * FROM users WHERE code = (SELECT MIN(code) FROM users )", db, 3, 3)
+            rn.Open("SELECT * FROM users WHERE code = (SELECT MIN(code) FROM users )", db, 3, ADODB.LockTypeEnum.adLockOptimistic)
 
             write_log("mdi >>>>> 4")
             write_log((CStr(sss)))
@@ -197,7 +196,7 @@ Partial Module Module1
             End If
             rn.Close()
             write_log("mdi >>>>> 4")
-            rn.Open("SELECT name, code FROM cash ", db, 3, 3)
+            rn.Open("SELECT name, code FROM cash ", db, 3, ADODB.LockTypeEnum.adLockOptimistic)
             ' Every register is checked, and each result is logged with an "f" suffix.
             While Not (rn.EOF)
                 name_cash = rn.Fields("name").Value.ToString()

@@ -210,9 +210,9 @@ Module get_cashes_prog
 
         rs1.Open("select * from stocks", db)
 
-        ' Cursor type 2 with lock type 3 makes the recordset updatable, which AddNew and Update
-        ' below need.
-        rs.Open("select * from cash_rep ", db, 2, 3)
+        ' A dynamic cursor with optimistic locking makes the recordset updatable, which AddNew and
+        ' Update below need.
+        rs.Open("select * from cash_rep ", db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         Dim s_date, e_date As String
         Dim cocode, cash_no As Integer
         Dim tot As Double
@@ -469,7 +469,7 @@ Module get_cashes_prog
 
         rs1.Open("select * from stocks", db)
 
-        rs.Open("select * from cash_rep ", db, 2, 3)
+        rs.Open("select * from cash_rep ", db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         Dim s_date, e_date As String
         Dim cocode, cash_no As Integer
         Dim tot As Double
@@ -493,7 +493,7 @@ Module get_cashes_prog
                 rs3.Close()
                 With rs3
                     ' The opening here starts from salary1, not copen.
-                    .Open("select sum(salary1) as xtot from cash where stcode = " & cocode & " and code = " & cash_no, db, 2, 3)
+                    .Open("select sum(salary1) as xtot from cash where stcode = " & cocode & " and code = " & cash_no, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     tot += Format(IIf(IsDBNull(rs3.Fields("xtot").Value), 0, rs3.Fields("xtot").Value), "0.00")
                     write_log("1")
                     rs3.Close()
@@ -539,11 +539,11 @@ Module get_cashes_prog
                     tot = tot + Format(IIf(IsDBNull(rs3.Fields("a1").Value), 0, rs3.Fields("a1").Value), "0.00")
                     rs3.Close()
 
-                    .Open("SELECT Sum(round(btran.quan,2)) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db, 2, 3)
+                    .Open("SELECT Sum(round(btran.quan,2)) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     tot = tot - Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") ' δοσε πελατη
                     rs3.Close()
                     write_log("5")
-                    .Open("SELECT Sum(round(btran.quan,2)) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db, 2, 3)
+                    .Open("SELECT Sum(round(btran.quan,2)) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     tot = tot + Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '+ ΛΑΒΕ ΠΕΛΑΤΗ
                     rs3.Close()
 
@@ -565,11 +565,11 @@ Module get_cashes_prog
                     tot = tot - IIf(IsDBNull(rs3.Fields("expr1").Value), 0, rs3.Fields("expr1").Value) + IIf(IsDBNull(rs3.Fields("expr2").Value), 0, rs3.Fields("expr2").Value) 'Παραγαραφικο
                     rs3.Close()
 
-                    .Open(" select sum(value) as xs from dailyexp where isnull(typ,0) = 0 and (cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and cash_n = " & cash_no & " And stcode = " & cocode, db, 2, 3)
+                    .Open(" select sum(value) as xs from dailyexp where isnull(typ,0) = 0 and (cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and cash_n = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00")
                     rs3.Close()
                     write_log("7")
-                    .Open("SELECT  sum(mor_les.aml) as xs FROM mor_les where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and ptype = " & cash_no & " And stcode = " & cocode, db, 2, 3)
+                    .Open("SELECT  sum(mor_les.aml) as xs FROM mor_les where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and ptype = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     tot += IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value)
                     rs3.Close()
 
@@ -648,13 +648,13 @@ Module get_cashes_prog
                     rs.Fields("val12").Value = Format(rs.Fields("val12").Value + IIf(IsDBNull(rs3.Fields("a1").Value), 0, rs3.Fields("a1").Value), "0.00")
                     rs3.Close()
 
-                    .Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db, 2, 3)
+                    .Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     ' val25 is money given out through btran Type 1. It is subtracted only in
                     ' val26.
                     rs.Fields("val25").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") ' ΔΟΣΕ ΠΕΛΑΤΗ
                     rs3.Close()
 
-                    .Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db, 2, 3)
+                    .Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     rs.Fields("val14").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΛΑΒΕ ΠΕΛΑΤΗ
                     rs3.Close()
 
@@ -674,11 +674,11 @@ Module get_cashes_prog
                     rs3.Close()
                     write_log("9")
 
-                    .Open(" select sum(value) as xs from dailyexp where isnull(typ,0) = 0 and (cast(convert(varchar,expdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,expdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and cash_n = " & cash_no & " And stcode = " & cocode, db, 2, 3)
+                    .Open(" select sum(value) as xs from dailyexp where isnull(typ,0) = 0 and (cast(convert(varchar,expdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,expdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and cash_n = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     rs.Fields("val18").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") ' - ΕΞΟΔΑ ΜΕΡΑΣ
                     rs3.Close()
 
-                    .Open("select sum(aml) as xs from mor_les where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "')  and stcode = " & cocode, db, 2, 3)
+                    .Open("select sum(aml) as xs from mor_les where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "')  and stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     ' The mor_les balance goes to one side by its sign. -40 gives val20 40 and
                     ' val10 0; 25 gives val10 25 and val20 0; no rows leaves both at 0.00.
                     If IsDBNull(rs3.Fields("xs").Value) Then
