@@ -9,7 +9,6 @@ Partial Module Module1
         Dim xx As ADODB.Recordset = New ADODB.Recordset
         Dim xx1 As ADODB.Recordset = New ADODB.Recordset
         Dim xx2 As ADODB.Recordset = New ADODB.Recordset
-        Dim xtemp As Integer
         Dim xx3 As ADODB.Recordset = New ADODB.Recordset
         ' Only rows for this fcust and xcocode are removed, so rerunning the report replaces those
         ' rows instead of adding duplicates. Rows for other keys stay.

@@ -23,7 +23,6 @@ Partial Module Module1
         ' A dynamic cursor with optimistic locking lets this recordset take AddNew and Update.
         ' The other recordsets are opened read-only.
         rsv.Open("select * from cash_rep ", db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
-        Dim hh As Integer
         Do While Not rscr.EOF
 
             i = rscr.Fields("code").Value

@@ -70,10 +70,10 @@ Partial Module Module1
             FileClose(ffile)
             xsqldata = f11.xdata
             xsqlserver = f11.xserver
-            Dim t_sql As String, t_sqldata As String
-            Dim t_sqlserver As String, t_ip As String
+            Dim t_sql As String
+            Dim t_sqlserver As String
             t_sqlserver = Trim(xsqlserver)
-            write_log((CStr(sss)))
+            write_log(CStr(sss))
             xsqldata = decod_txt(Trim(f11.xdata))
             xsqlserver = decod_txt(Trim(f11.xserver))
             xip = decod_txt(Trim(f11.xip))
@@ -182,7 +182,7 @@ Partial Module Module1
             rn.Open("SELECT * FROM users WHERE code = (SELECT MIN(code) FROM users )", db, 3, ADODB.LockTypeEnum.adLockOptimistic)
 
             write_log("mdi >>>>> 4")
-            write_log((CStr(sss)))
+            write_log(CStr(sss))
             If sss = 0 Then
                 ' When coded is null or 0, the stored pass is used as is. Otherwise it goes
                 ' through get_pass.
@@ -200,7 +200,7 @@ Partial Module Module1
             ' Every register is checked, and each result is logged with an "f" suffix.
             While Not (rn.EOF)
                 name_cash = rn.Fields("name").Value.ToString()
-                code_cash = rn.Fields("code").Value.ToString()
+                code_cash = rn.Fields("code").Value
                 write_log(sendData.CheckCashIS(code_cash, name_cash, sss) & "f")
                 rn.MoveNext()
             End While
@@ -305,9 +305,7 @@ L0:
     End Function
 
     Sub sa_pass()
-        Dim sss As Short, f11 As ztype
-        Dim t_sql As String, t_sqldata As String
-        Dim t_sqlserver As String, t_ip As String
+        Dim sss As Short
 
         Dim ffile = FreeFile()
         FileOpen(ffile, "D:\stk\bian3.FIL", OpenMode.Random, , OpenShare.Shared, Len(sss))

@@ -202,7 +202,6 @@ Module get_cashes_prog
         Dim rs As New ADODB.Recordset
         Dim rs1 As New ADODB.Recordset
         Dim rs2 As New ADODB.Recordset
-        Dim cash_c As Integer
         Dim rs3 As New ADODB.Recordset
         ' This clears the earlier rows of this customer and company first, so a rerun replaces the
         ' report instead of duplicating it. The delete must stay ahead of the AddNew calls.
@@ -463,7 +462,6 @@ Module get_cashes_prog
         Dim rs As New ADODB.Recordset
         Dim rs1 As New ADODB.Recordset
         Dim rs2 As New ADODB.Recordset
-        Dim cash_c As Integer
         Dim rs3 As New ADODB.Recordset
         db.Execute("delete from cash_rep where ccode = " & fcust & " and cocode = " & xcocode)
 
@@ -809,7 +807,6 @@ er:
         FileClose(x1)
         SysdirN = get_sys_dir()
         Nchk = x
-        Dim msg As String
         Dim Nrec As Nrec_
         Dim ADMPath As String
         Dim npath As String = SysdirN
