@@ -213,11 +213,11 @@ Module get_cashes_prog
         ' Update below need.
         rs.Open("select * from cash_rep ", db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         Dim s_date, e_date As String
-        Dim cocode, cash_no As Integer
+        Dim stcode, cash_no As Integer
         Dim tot As Double
         While Not rs1.EOF
-            cocode = rs1.Fields("code").Value
-            rs2.Open("select * from cash where stcode = " & cocode, db)
+            stcode = rs1.Fields("code").Value
+            rs2.Open("select * from cash where stcode = " & stcode, db)
             While Not rs2.EOF
                 cash_no = rs2.Fields("code").Value
                 tot = 0
@@ -229,7 +229,7 @@ Module get_cashes_prog
                 ' Only the last shift by scode counts. With no shift at all, the window is today
                 ' 00:00:00 to 23:59:59. A shift with no e_date is still open and runs to the end
                 ' of today.
-                rs3.Open("select *,work_name FROM shift LEFT JOIN worker ON shift.man_ = worker.work_code where stcode =" & cocode & " AND cash_no = " & cash_no & "  ORDER BY shift.scode", db)
+                rs3.Open("select *,work_name FROM shift LEFT JOIN worker ON shift.man_ = worker.work_code where stcode =" & stcode & " AND cash_no = " & cash_no & "  ORDER BY shift.scode", db)
                 If rs3.RecordCount = 0 Then
                     s_date = Format(Now.Date, "yyyy/MM/dd") & " 00:00:00"
                     e_date = Format(Now.Date, "yyyy/MM/dd") & " 23:59:59"
@@ -244,42 +244,42 @@ Module get_cashes_prog
                     ' including s_date. The shift figures further down use strictly after s_date
                     ' up to and including e_date, so a record stamped exactly at s_date counts
                     ' only in the opening.
-                    .Open("select sum(copen) as xtot from cash where stcode = " & cocode & " and code = " & cash_no, db)
+                    .Open("select sum(copen) as xtot from cash where stcode = " & stcode & " and code = " & cash_no, db)
                     tot += IIf(IsDBNull(rs3.Fields("xtot").Value), 0, rs3.Fields("xtot").Value)
                     rs3.Close()
 
                     ' Date and time are stored in separate columns. A record whose time_ is null
                     ' counts as midnight of its day.
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 ", db)
                     ' Each term passes through Format "0.00", so it is rounded to two decimals and
                     ' turned back from text before it is added. tot is therefore a sum of rounded
                     ' parts.
                     tot += Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '+ ΤΑΜΕΙΟ ΠΩΛΗΣΕΙΣ
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΑΧΡΕΩΣΤΟ 
                     rs3.Close()
 
-                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
+                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΚΑΡΤΑ
                     rs3.Close()
 
-                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
+                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΚΑΡΤΑ2
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΠΙΣΤΗ
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΠΙΣΤΕΣ ΕΠΙΣΤΡΟΦΕΣ
                     rs3.Close()
 
 
 
-                    .Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     ' vencuspay rows with ptype 2 add to the opening and rows with ptype 1
                     ' subtract. The same two sums fill val11 and val16 for the shift.
                     tot = tot + Format(IIf(IsDBNull(rs3.Fields("a2").Value), 0, rs3.Fields("a2").Value), "0.00") '+ δοσε πελατη
@@ -288,11 +288,11 @@ Module get_cashes_prog
 
                     ' btran rows of Type 1 subtract and rows of Type 0 add, counting only type1 =
                     ' 1.
-                    .Open("SELECT Sum(btran.quan) AS xs From btran Where cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(btran.quan) AS xs From btran Where cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     tot = tot - Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- Δοσε πελατη
                     rs3.Close()
 
-                    .Open("SELECT Sum(btran.quan) AS xs From btran Where cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(btran.quan) AS xs From btran Where cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     tot = tot + Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '+ λαβε πελατη
                     rs3.Close()
 
@@ -300,26 +300,26 @@ Module get_cashes_prog
                     ' cfr and cash_nf name the sending store and register, so the amount leaves
                     ' this opening. The next query adds it where cto and cash_nt match, which
                     ' moves a transfer from one register's opening to the other's.
-                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & cocode & " and cach_t.cash_nf = " & cash_no & " and cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "'", db)
+                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & stcode & " and cach_t.cash_nf = " & cash_no & " and cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "'", db)
                     tot = tot - Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- Μεταφορα Χρηματα
                     rs3.Close()
 
-                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & cocode & " and cach_t.cash_nt =" & cash_no & " and cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "'", db)
+                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & stcode & " and cach_t.cash_nt =" & cash_no & " and cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "'", db)
                     tot = tot + Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '+ Μεταφορα Χρηματων
                     rs3.Close()
 
                     ' in_out rows with type1 0 subtract and rows with type1 1 add.
-                    .Open("SELECT Sum(case when[type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end ) AS Expr2 From in_out WHERE cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(case when[type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end ) AS Expr2 From in_out WHERE cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     tot = tot - Format(IIf(IsDBNull(rs3.Fields("expr1").Value), 0, rs3.Fields("expr1").Value), "0.00") + Format(IIf(IsDBNull(rs3.Fields("expr2").Value), 0, rs3.Fields("expr2").Value), "0.00") '-+ Παραγαραφικο
                     rs3.Close()
 
-                    .Open(" select sum(value) as xs from dailyexp where cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open(" select sum(value) as xs from dailyexp where cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     tot = tot - Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΕΞΟΔΑ ΜΕΡΑΣ
                     rs3.Close()
 
                     ' This is the only term added without passing through Format, so it is not
                     ' rounded.
-                    .Open("SELECT  sum(mor_les.aml) as xs FROM mor_les where cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and ptype = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT  sum(mor_les.aml) as xs FROM mor_les where cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and ptype = " & cash_no & " And stcode = " & stcode, db)
                     tot = tot + IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value) ' ΥΠΟΛΟΙΠΟ ΠΡΩΗΝ
 
                     rs3.Close()
@@ -327,73 +327,73 @@ Module get_cashes_prog
                     ' Turnover and returns here have no ptype filter, so every register row of one
                     ' store carries the same store-wide val1 and val2. They count vcode <> -1
                     ' sales, while the register figures below count vcode = -1.
-                    .Open("select sum(ptot) as xs from sales where  cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode <> -1 ", db)
+                    .Open("select sum(ptot) as xs from sales where  cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode <> -1 ", db)
                     rs.Fields("val1").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΤΖΙΡΟΣ
 
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where  cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
+                    .Open("select sum(ptot) as xs from sales where  cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & stcode & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
                     rs.Fields("val2").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΕΠΙΣΤΡΟΦΕΣ
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1  ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1  ", db)
                     rs.Fields("val3").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'Μετρητα-εισπραξεις
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
                     rs.Fields("val4").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΑΧΡΕΩΣΤΟ 
                     rs3.Close()
 
-                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
+                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
                     rs.Fields("val5").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΚΑΡΤΑ
                     rs3.Close()
 
-                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
+                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
                     rs.Fields("val6").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΚΑΡΤΑ2 
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
                     rs.Fields("val7").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΠΙΣΤΗ 
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & stcode & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
                     rs.Fields("val8").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΠΙΣΤΕΣ ΕΠΙΣΤΡΟΦΕΣ
 
                     rs3.Close()
 
-                    .Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     rs.Fields("val11").Value = Format(IIf(IsDBNull(rs3.Fields("a2").Value), 0, rs3.Fields("a2").Value), "0.00") '+ δοσε πελατη
                     rs.Fields("val16").Value = Format(IIf(IsDBNull(rs3.Fields("a1").Value), 0, rs3.Fields("a1").Value), "0.00") '- λαβε πελατη
                     rs3.Close()
 
-                    .Open("SELECT Sum(btran.quan) AS xs From btran Where cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(btran.quan) AS xs From btran Where cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     rs.Fields("val18").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- Δοσε πελατη
                     rs3.Close()
 
-                    .Open("SELECT Sum(btran.quan) AS xs From btran Where cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(btran.quan) AS xs From btran Where cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     rs.Fields("val13").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") ' λαβε πελατη
                     rs3.Close()
 
-                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & cocode & " and cach_t.cash_nf = " & cash_no & " and cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "'", db)
+                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & stcode & " and cach_t.cash_nf = " & cash_no & " and cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "'", db)
                     rs.Fields("val17").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- Μεταφορα Χρηματα
 
                     rs3.Close()
 
-                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & cocode & " and cach_t.cash_nt =" & cash_no & " and cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "'", db)
+                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & stcode & " and cach_t.cash_nt =" & cash_no & " and cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "'", db)
                     rs.Fields("val12").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '+ Μεταφορα Χρηματων
                     rs3.Close()
 
-                    .Open("SELECT Sum(case when [type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end) AS Expr2 From in_out WHERE cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(case when [type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end) AS Expr2 From in_out WHERE cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     rs.Fields("val20").Value = Format(IIf(IsDBNull(rs3.Fields("expr1").Value), 0, rs3.Fields("expr1").Value), "0.00") '- παραγαραφικο
                     rs.Fields("val14").Value = Format(IIf(IsDBNull(rs3.Fields("expr2").Value), 0, rs3.Fields("expr2").Value), "0.00") '+παραγαραφικο
                     rs3.Close()
 
-                    .Open(" select sum(value) as xs from dailyexp where cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open(" select sum(value) as xs from dailyexp where cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     rs.Fields("val19").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") ' -ΕΞΟΔΑ ΜΕΡΑΣ
 
                     rs3.Close()
 
-                    .Open("select sum(aml) as xs from mor_les where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & cocode, db)
+                    .Open("select sum(aml) as xs from mor_les where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & "' and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "' and stcode = " & stcode, db)
                     ' With no mor_les rows in the shift, both val9 and val21 stay at 0.00.
                     If IsDBNull(rs3.Fields("xs").Value) Then
 
@@ -434,7 +434,7 @@ Module get_cashes_prog
                     ' d_from and d_to record the window the row was built from.
                     rs.Fields("d_from").Value = s_date
                     rs.Fields("d_to").Value = e_date
-                    rs.Fields("stcode").Value = cocode
+                    rs.Fields("stcode").Value = stcode
                     rs.Fields("cash_c").Value = cash_no
                     rs.Update()
 
@@ -469,17 +469,17 @@ Module get_cashes_prog
 
         rs.Open("select * from cash_rep ", db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         Dim s_date, e_date As String
-        Dim cocode, cash_no As Integer
+        Dim stcode, cash_no As Integer
         Dim tot As Double
         While Not rs1.EOF
-            cocode = rs1.Fields("code").Value
-            rs2.Open("select * from cash where stcode = " & cocode, db)
+            stcode = rs1.Fields("code").Value
+            rs2.Open("select * from cash where stcode = " & stcode, db)
             While Not rs2.EOF
                 cash_no = rs2.Fields("code").Value
                 tot = 0
                 rs.AddNew()
 
-                rs3.Open("select *,work_name FROM shift LEFT JOIN worker ON shift.man_ = worker.work_code where stcode =" & cocode & " AND cash_no = " & cash_no & "  ORDER BY shift.scode", db)
+                rs3.Open("select *,work_name FROM shift LEFT JOIN worker ON shift.man_ = worker.work_code where stcode =" & stcode & " AND cash_no = " & cash_no & "  ORDER BY shift.scode", db)
                 If rs3.RecordCount = 0 Then
                     s_date = Format(Now.Date, "yyyy/MM/dd") & " 00:00:00"
                     e_date = Format(Now.Date, "yyyy/MM/dd") & " 23:59:59"
@@ -491,7 +491,7 @@ Module get_cashes_prog
                 rs3.Close()
                 With rs3
                     ' The opening here starts from salary1, not copen.
-                    .Open("select sum(salary1) as xtot from cash where stcode = " & cocode & " and code = " & cash_no, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                    .Open("select sum(salary1) as xtot from cash where stcode = " & stcode & " and code = " & cash_no, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     tot += Format(IIf(IsDBNull(rs3.Fields("xtot").Value), 0, rs3.Fields("xtot").Value), "0.00")
                     write_log("1")
                     rs3.Close()
@@ -499,101 +499,101 @@ Module get_cashes_prog
                     ' Opening cash sales leave out stype 1. For those sales only the paid part,
                     ' disboun, is added at the next step, so the unpaid rest stays out of the
                     ' drawer.
-                    .Open("select sum(round(ptot,2)) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype <> 1", db)
+                    .Open("select sum(round(ptot,2)) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype <> 1", db)
                     tot += Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00")
                     write_log("2")
                     rs3.Close()
 
-                    .Open("select sum(DISBOUN)  as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
+                    .Open("select sum(DISBOUN)  as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
                     tot += Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") ' ΑΧΡΕΩΣΤΟ
                     rs3.Close()
 
-                    .Open("select sum(round(disboun,2)) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
+                    .Open("select sum(round(disboun,2)) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΚΑΡΤΑ
                     rs3.Close()
 
                     write_log("3")
-                    .Open("select sum(round(disboun,2)) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
+                    .Open("select sum(round(disboun,2)) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΚΑΡΤΑ2
                     rs3.Close()
 
-                    .Open("select sum(round(ptot,2)) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
+                    .Open("select sum(round(ptot,2)) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΠΙΣΤΗ
                     rs3.Close()
 
                     ' Returns of ctype 2 or 3 are taken out. The next step adds back their stype 3
                     ' card part, the same offset val6 gets for the shift.
-                    .Open("select sum(round(ptot,2)) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 2 Or ctype = 3) and vcode = -1  and stype <> 1 ", db)
+                    .Open("select sum(round(ptot,2)) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 2 Or ctype = 3) and vcode = -1  and stype <> 1 ", db)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΠΙΣΤΕΣ ΕΠΙΣΤΡΟΦΕΣ
                     rs3.Close()
 
-                    .Open("select sum(round(disboun,2)) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 2 Or ctype = 3) and vcode = -1 and stype = 3 ", db)
+                    .Open("select sum(round(disboun,2)) as xs from sales where ptype = " & cash_no & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 2 Or ctype = 3) and vcode = -1 and stype = 3 ", db)
                     tot += Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '+ ΠΙΣΤΕΣ ΕΠΙΣΤΡΟΦΕΣ
                     rs3.Close()
                     write_log("4")
                     ' cont_pay payments add to the opening. For the shift they are added into
                     ' val12.
-                    .Open("SELECT Sum(val) AS a1 From cont_pay WHERE (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' ) and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(val) AS a1 From cont_pay WHERE (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' ) and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     tot = tot + Format(IIf(IsDBNull(rs3.Fields("a1").Value), 0, rs3.Fields("a1").Value), "0.00")
                     rs3.Close()
 
-                    .Open("SELECT Sum(round(btran.quan,2)) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                    .Open("SELECT Sum(round(btran.quan,2)) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & stcode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     tot = tot - Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") ' δοσε πελατη
                     rs3.Close()
                     write_log("5")
-                    .Open("SELECT Sum(round(btran.quan,2)) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                    .Open("SELECT Sum(round(btran.quan,2)) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & stcode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     tot = tot + Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '+ ΛΑΒΕ ΠΕΛΑΤΗ
                     rs3.Close()
 
                     ' delv_v of stype 4 sales adds to the opening. The shift counterpart is val8.
-                    .Open("select sum(delv_v) as xs from sales where cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00') as datetime)<='" & s_date & "' and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4  and ptype = " & cash_no, db)
+                    .Open("select sum(delv_v) as xs from sales where cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00') as datetime)<='" & s_date & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4  and ptype = " & cash_no, db)
                     tot += Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '+ ΠΑΡΑΓΓΕΛΙA ΠΕΛΑΤΗ 
                     rs3.Close()
 
-                    .Open("SELECT Sum(round(cach_t.caml,2)) AS xs From cach_t WHERE cach_t.cfr=" & cocode & " and cach_t.cash_nf = " & cash_no & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "')", db)
+                    .Open("SELECT Sum(round(cach_t.caml,2)) AS xs From cach_t WHERE cach_t.cfr=" & stcode & " and cach_t.cash_nf = " & cash_no & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "')", db)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") ' Μεταφορα Χρηματων
                     rs3.Close()
 
                     write_log("6")
-                    .Open("SELECT Sum(round(cach_t.caml,2)) AS xs From cach_t WHERE cach_t.cto=" & cocode & " and cach_t.cash_nt =" & cash_no & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "')", db)
+                    .Open("SELECT Sum(round(cach_t.caml,2)) AS xs From cach_t WHERE cach_t.cto=" & stcode & " and cach_t.cash_nt =" & cash_no & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "')", db)
                     tot += Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '+  Μεταφορα Χρηματων
                     rs3.Close()
 
-                    .Open("SELECT Sum(case when [type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end ) AS Expr2 From in_out WHERE cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(case when [type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end ) AS Expr2 From in_out WHERE cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     tot = tot - IIf(IsDBNull(rs3.Fields("expr1").Value), 0, rs3.Fields("expr1").Value) + IIf(IsDBNull(rs3.Fields("expr2").Value), 0, rs3.Fields("expr2").Value) 'Παραγαραφικο
                     rs3.Close()
 
-                    .Open(" select sum(value) as xs from dailyexp where isnull(typ,0) = 0 and (cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and cash_n = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                    .Open(" select sum(value) as xs from dailyexp where isnull(typ,0) = 0 and (cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and cash_n = " & cash_no & " And stcode = " & stcode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     tot -= Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00")
                     rs3.Close()
                     write_log("7")
-                    .Open("SELECT  sum(mor_les.aml) as xs FROM mor_les where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and ptype = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                    .Open("SELECT  sum(mor_les.aml) as xs FROM mor_les where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "') and ptype = " & cash_no & " And stcode = " & stcode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     tot += IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value)
                     rs3.Close()
 
-                    .Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' ) and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & s_date & "' ) and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     tot += Format(IIf(IsDBNull(rs3.Fields("A2").Value), 0, rs3.Fields("A2").Value), "0.00") '+ δοσε πελατη
                     tot -= Format(IIf(IsDBNull(rs3.Fields("a1").Value), 0, rs3.Fields("a1").Value), "0.00") '- λαβε πελατη
                     rs3.Close()
 
                     ' Unlike dist_rep, val1 and val2 here are filtered by ptype, so each register
                     ' gets its own figures.
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode <> -1 ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode <> -1 ", db)
                     rs.Fields("val1").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00")
 
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & stcode & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
                     rs.Fields("val2").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΕΠΙΣΤΡΟΦΕΣ
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype <> 1", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype <> 1", db)
                     rs.Fields("val3").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'Μετρητα-εισπραξεις
                     rs3.Close()
                     write_log("7")
 
 
-                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
+                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
                     ' val3 is cash sales other than stype 1 plus the paid part of stype 1 sales.
                     ' For example, 300 + 40 = 340.
                     rs.Fields("val3").Value = Format(rs.Fields("val3").Value + IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'AΠΛΗΡΩΤΟΙ
@@ -602,81 +602,81 @@ Module get_cashes_prog
                     ' val4 is the unpaid remainder ptot - disboun of stype 1 sales, reduced by
                     ' stype 1 returns on the next step. For example, ptot 100 and disboun 40 give
                     ' 60, and 10 returned leaves 50.
-                    .Open("select sum(ptot - disboun) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
+                    .Open("select sum(ptot - disboun) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
                     rs.Fields("val4").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- ΑΧΡΕΩΣΤΟ
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 3 Or ctype = 2) and vcode = -1 and stype = 1 ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & stcode & " and (ctype = 3 Or ctype = 2) and vcode = -1 and stype = 1 ", db)
                     rs.Fields("val4").Value = Format(rs.Fields("val4").Value - IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΑΠΛΗΡΩΤΟΙ
                     rs3.Close()
 
-                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
+                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
                     rs.Fields("val5").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΚΑΡΤΑ
                     rs3.Close()
 
-                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
+                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
                     rs.Fields("val6").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΚΑΡΤΑ 2
                     rs3.Close()
                     write_log("8")
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
                     rs.Fields("val7").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΠΙΣΤΗ
                     rs3.Close()
 
-                    .Open("select sum(delv_v) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 ", db)
+                    .Open("select sum(delv_v) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 ", db)
                     rs.Fields("val8").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") ' ΠΑΡΑΓΓΕΛΙΑ
                     rs3.Close()
 
-                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 3 Or ctype = 2) and vcode = -1 and stype <> 1 ", db)
+                    .Open("select sum(ptot) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & stcode & " and (ctype = 3 Or ctype = 2) and vcode = -1 and stype <> 1 ", db)
                     rs.Fields("val9").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΠΙΣΤΕΣ ΕΠΙΣΤΡΟΦΕΣ
                     rs3.Close()
 
-                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & cocode & " and (ctype = 3 Or ctype = 2) and vcode = -1 and stype = 3 ", db)
+                    .Open("select sum(disboun) as xs from sales where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and stcode = " & stcode & " and (ctype = 3 Or ctype = 2) and vcode = -1 and stype = 3 ", db)
                     ' val6 is card-2 sales net of card-2 returns and can come out negative.
                     rs.Fields("val6").Value = Format(rs.Fields("val6").Value - IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΠΙΣΤΕΣ ΕΠΙΣΤΡΟΦΕΣ
                     rs3.Close()
 
-                    .Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     rs.Fields("val12").Value = Format(IIf(IsDBNull(rs3.Fields("A2").Value), 0, rs3.Fields("A2").Value), "0.00")
                     rs.Fields("val17").Value = Format(IIf(IsDBNull(rs3.Fields("a1").Value), 0, rs3.Fields("a1").Value), "0.00")
                     rs3.Close()
 
-                    .Open("SELECT Sum(val) AS a1 From cont_pay WHERE  (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(val) AS a1 From cont_pay WHERE  (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     ' val12 is vencuspay ptype 2 plus cont_pay for the shift.
                     rs.Fields("val12").Value = Format(rs.Fields("val12").Value + IIf(IsDBNull(rs3.Fields("a1").Value), 0, rs3.Fields("a1").Value), "0.00")
                     rs3.Close()
 
-                    .Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                    .Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & stcode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     ' val25 is money given out through btran Type 1. It is subtracted only in
                     ' val26.
                     rs.Fields("val25").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") ' ΔΟΣΕ ΠΕΛΑΤΗ
                     rs3.Close()
 
-                    .Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                    .Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_no & " And stcode = " & stcode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     rs.Fields("val14").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") 'ΛΑΒΕ ΠΕΛΑΤΗ
                     rs3.Close()
 
-                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & cocode & " and cach_t.cash_nf = " & cash_no & " and (cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "')", db)
+                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & stcode & " and cach_t.cash_nf = " & cash_no & " and (cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "')", db)
                     ' val24 holds transfers out of this register. It is not in val21 and is
                     ' subtracted only in val26.
                     rs.Fields("val24").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '- Μεταφορα Χρηματα
                     rs3.Close()
 
-                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & cocode & " and cach_t.cash_nt =" & cash_no & " and (cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "')", db)
+                    .Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & stcode & " and cach_t.cash_nt =" & cash_no & " and (cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "')", db)
                     rs.Fields("val13").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") '+ Μεταφορα Χρηματων
                     rs3.Close()
 
-                    .Open("SELECT Sum(case when [type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end ) AS Expr2 From in_out WHERE (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and cash_n = " & cash_no & " And stcode = " & cocode, db)
+                    .Open("SELECT Sum(case when [type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end ) AS Expr2 From in_out WHERE (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and cash_n = " & cash_no & " And stcode = " & stcode, db)
                     rs.Fields("val19").Value = Format(IIf(IsDBNull(rs3.Fields("expr1").Value), 0, rs3.Fields("expr1").Value), "0.00") 'παραγαραφικο
                     rs.Fields("val15").Value = Format(IIf(IsDBNull(rs3.Fields("expr2").Value), 0, rs3.Fields("expr2").Value), "0.00") 'παραγαραφικο
                     rs3.Close()
                     write_log("9")
 
-                    .Open(" select sum(value) as xs from dailyexp where isnull(typ,0) = 0 and (cast(convert(varchar,expdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,expdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and cash_n = " & cash_no & " And stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                    .Open(" select sum(value) as xs from dailyexp where isnull(typ,0) = 0 and (cast(convert(varchar,expdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,expdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "') and cash_n = " & cash_no & " And stcode = " & stcode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     rs.Fields("val18").Value = Format(IIf(IsDBNull(rs3.Fields("xs").Value), 0, rs3.Fields("xs").Value), "0.00") ' - ΕΞΟΔΑ ΜΕΡΑΣ
                     rs3.Close()
 
-                    .Open("select sum(aml) as xs from mor_les where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "')  and stcode = " & cocode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                    .Open("select sum(aml) as xs from mor_les where ptype = " & cash_no & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & s_date & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & e_date & "')  and stcode = " & stcode, db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     ' The mor_les balance goes to one side by its sign. -40 gives val20 40 and
                     ' val10 0; 25 gives val10 25 and val20 0; no rows leaves both at 0.00.
                     If IsDBNull(rs3.Fields("xs").Value) Then
@@ -717,7 +717,7 @@ Module get_cashes_prog
                     rs.Fields("cocode").Value = xcocode
                     rs.Fields("d_from").Value = s_date
                     rs.Fields("d_to").Value = e_date
-                    rs.Fields("stcode").Value = cocode
+                    rs.Fields("stcode").Value = stcode
                     rs.Fields("cash_c").Value = cash_no
                     rs.Update()
 
