@@ -17,7 +17,7 @@ Partial Module Module1
         ' them. The same pair is written into each new row.
         db.Execute("delete from cash_rep where ccode = " & fcust & " and cocode = " & xcocode)
         rscr.Open("select * from stocks", db)
-        Dim i, ii As Integer
+        Dim stcode, cash_c As Integer
         Dim dfrom, dto As String
         Dim xtot As Double
         ' A dynamic cursor with optimistic locking lets this recordset take AddNew and Update.
@@ -25,12 +25,12 @@ Partial Module Module1
         rsv.Open("select * from cash_rep ", db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         Do While Not rscr.EOF
 
-            i = rscr.Fields("code").Value
-            rssl.Open("select * from cash where stcode = " & i, db)
+            stcode = rscr.Fields("code").Value
+            rssl.Open("select * from cash where stcode = " & stcode, db)
 
             Do While Not rssl.EOF
 
-                ii = rssl.Fields("code").Value
+                cash_c = rssl.Fields("code").Value
                 xtot = 0
 
                 ' The new row stays pending until Update further down. That is why the totals near
@@ -38,7 +38,7 @@ Partial Module Module1
                 rsv.AddNew()
                 ' Only the last shift by scode sets the report window. With no shift rows, the
                 ' window is today from 00:00:00 to 23:59:59.
-                rs1.Open("select *,work_name FROM shift LEFT JOIN worker ON shift.man_ = worker.work_code where stcode =" & i & " AND cash_no = " & ii & "  ORDER BY shift.scode", db)
+                rs1.Open("select *,work_name FROM shift LEFT JOIN worker ON shift.man_ = worker.work_code where stcode =" & stcode & " AND cash_no = " & cash_c & "  ORDER BY shift.scode", db)
                 If rs1.RecordCount = 0 Then
                     dfrom = Format(Now.Date, "yyyy/MM/dd") & " 00:00:00"
                     dto = Format(Now.Date, "yyyy/MM/dd") & " 23:59:59"
@@ -56,7 +56,7 @@ Partial Module Module1
                 rs1.Close()
 
                 ' The opening balance starts from this register's salary1 sum.
-                rs1.Open("select sum(salary1) as xtot from cash where stcode = " & i & " and code = " & ii, db)
+                rs1.Open("select sum(salary1) as xtot from cash where stcode = " & stcode & " and code = " & cash_c, db)
                 ' Format turns each term into a two-decimal string, which VB converts back to a
                 ' number when it is added to xtot. Each term is rounded before summing, for
                 ' example 12.5 becomes "12.50" and then 12.5.
@@ -67,73 +67,73 @@ Partial Module Module1
                 ' style 8 (hh:mi:ss). A missing time counts as midnight. Opening queries use <=
                 ' dfrom and shift queries use > dfrom, so a record stamped exactly at the shift
                 ' start counts only in the opening balance.
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 ", db)
                 xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 ' These opening queries use the same filters as the shift queries for val3 to
                 ' val8, with the signs val10 gives them: val3 adds and val4 to val8 subtract.
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
                 xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
-                rs1.Open("select sum(disboun) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
+                rs1.Open("select sum(disboun) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
                 xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
-                rs1.Open("select sum(disboun) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
+                rs1.Open("select sum(disboun) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
                 xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
                 xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & i & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and stcode = " & stcode & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
                 xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 ' a1 sums ptype 1 and a2 sums ptype 2. This is the same split used for val16 and
                 ' val11 in the shift figures.
-                rs1.Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' ) and cash_n = " & ii & " And stcode = " & i, db)
+                rs1.Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' ) and cash_n = " & cash_c & " And stcode = " & stcode, db)
 
                 xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("A2").Value), 0, rs1.Fields("A2").Value), "0.00")
                 xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("A1").Value), 0, rs1.Fields("A1").Value), "0.00")
                 rs1.Close()
 
-                rs1.Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & ii & " And stcode = " & i, db)
+                rs1.Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_c & " And stcode = " & stcode, db)
 
                 xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
-                rs1.Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & ii & " And stcode = " & i, db)
+                rs1.Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_c & " And stcode = " & stcode, db)
                 xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 '----------------تحويلات اول المده
 
-                rs1.Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & i & " and cach_t.cash_nf = " & ii & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "')", db)
+                rs1.Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & stcode & " and cach_t.cash_nf = " & cash_c & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "')", db)
 
                 xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
-                rs1.Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & i & " and cach_t.cash_nt =" & ii & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "')", db)
+                rs1.Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & stcode & " and cach_t.cash_nt =" & cash_c & " and (cast(convert(varchar,[cdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "')", db)
                 xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 '------------------------- ايداعات
-                rs1.Open("SELECT Sum(case when [type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end ) AS Expr2 From in_out WHERE cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and cash_n = " & ii & " And stcode = " & i, db)
+                rs1.Open("SELECT Sum(case when [type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end ) AS Expr2 From in_out WHERE cast(convert(varchar,[date],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "' and cash_n = " & cash_c & " And stcode = " & stcode, db)
                 xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("expr1").Value), 0, rs1.Fields("expr1").Value) - IIf(IsDBNull(rs1.Fields("expr2").Value), 0, rs1.Fields("expr2").Value), "0.00")
                 rs1.Close()
 
-                rs1.Open(" select sum(value) as xs from dailyexp where (cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "') and cash_n = " & ii & " And stcode = " & i, db)
+                rs1.Open(" select sum(value) as xs from dailyexp where (cast(convert(varchar,[expdate],101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dfrom & "') and cash_n = " & cash_c & " And stcode = " & stcode, db)
                 xtot = xtot - Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
                 ' mor_les compares its date column directly, with no time_ part, and uses a strict
                 ' <. Rows dated exactly at dfrom are left to the stock-count step, which matches
                 ' date = dfrom.
-                rs1.Open("SELECT  sum(mor_les.aml) as xs FROM mor_les where (date <'" & dfrom & "' ) and ptype = " & ii & " And stcode = " & i, db)
+                rs1.Open("SELECT  sum(mor_les.aml) as xs FROM mor_les where (date <'" & dfrom & "' ) and ptype = " & cash_c & " And stcode = " & stcode, db)
                 xtot = xtot + Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
@@ -141,7 +141,7 @@ Partial Module Module1
                 '-------------------------------------------------------
 
 
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode <> -1 ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode <> -1 ", db)
 
                 ' From here each query covers only the shift window, (dfrom, dto]. A null sum is
                 ' stored as "0.00".
@@ -149,49 +149,49 @@ Partial Module Module1
 
                 rs1.Close()
 
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & i & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & stcode & " and (ctype = 2 Or ctype = 3) and vcode <> -1  ", db)
 
                 rsv.Fields("val2").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 
                 rs1.Close()
 
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 ", db)
 
                 rsv.Fields("val3").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 
                 rs1.Close()
 
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 1 ", db)
 
                 rsv.Fields("val4").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 
                 rs1.Close()
 
-                rs1.Open("select sum(disboun) as xs from sales where ptype = " & ii & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
+                rs1.Open("select sum(disboun) as xs from sales where ptype = " & cash_c & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 2 ", db)
 
                 rsv.Fields("val5").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 
                 rs1.Close()
 
-                rs1.Open("select sum(disboun) as xs from sales where ptype = " & ii & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
+                rs1.Open("select sum(disboun) as xs from sales where ptype = " & cash_c & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 3 ", db)
 
                 rsv.Fields("val6").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 
                 rs1.Close()
 
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & i & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & stcode & " and (ctype = 0 Or ctype = 1) and vcode = -1 and stype = 4 and safe = 0 ", db)
 
                 rsv.Fields("val7").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 
                 rs1.Close()
 
-                rs1.Open("select sum(ptot) as xs from sales where ptype = " & ii & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & i & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
+                rs1.Open("select sum(ptot) as xs from sales where ptype = " & cash_c & " and (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and stcode = " & stcode & " and (ctype = 2 Or ctype = 3) and vcode = -1  ", db)
 
                 rsv.Fields("val8").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 
                 rs1.Close()
 
-                rs1.Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and cash_n = " & ii & " And stcode = " & i, db)
+                rs1.Open("SELECT Sum(case when [ptype]=1 then [quan] else 0 end ) AS a1, Sum(case when [ptype]=2 then [quan] else 0 end ) AS a2 From vencuspay WHERE  vencuspay.type=1 AND (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and cash_n = " & cash_c & " And stcode = " & stcode, db)
 
 
                 ' a2 (ptype 2) goes to val11, which feeds val15. a1 (ptype 1) goes to val16, which
@@ -200,32 +200,32 @@ Partial Module Module1
                 rsv.Fields("val16").Value = Format(IIf(IsDBNull(rs1.Fields("A1").Value), 0, rs1.Fields("A1").Value), "0.00")
                 rs1.Close()
 
-                rs1.Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & ii & " And stcode = " & i, db)
+                rs1.Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and btran.Type = 1 And btran.type1 = 1  and cash_n = " & cash_c & " And stcode = " & stcode, db)
 
                 rsv.Fields("val18").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 
                 rs1.Close()
 
-                rs1.Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & ii & " And stcode = " & i, db)
+                rs1.Open("SELECT Sum(btran.quan) AS xs From btran Where (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and btran.Type = 0 And btran.type1 = 1  and cash_n = " & cash_c & " And stcode = " & stcode, db)
 
                 rsv.Fields("val13").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 
                 rs1.Close()
 
 
-                rs1.Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & i & " and cach_t.cash_nf = " & ii & " and (cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "')", db)
+                rs1.Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cfr=" & stcode & " and cach_t.cash_nf = " & cash_c & " and (cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "')", db)
 
                 rsv.Fields("val17").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
                 rs1.Close()
 
 
-                rs1.Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & i & " and cach_t.cash_nt =" & ii & " and (cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "')", db)
+                rs1.Open("SELECT Sum(cach_t.caml) AS xs From cach_t WHERE cach_t.cto=" & stcode & " and cach_t.cash_nt =" & cash_c & " and (cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,cdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "')", db)
 
                 rsv.Fields("val12").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 
                 rs1.Close()
 
-                rs1.Open("SELECT Sum(case when [type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end ) AS Expr2 From in_out WHERE (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and cash_n = " & ii & " And stcode = " & i, db)
+                rs1.Open("SELECT Sum(case when [type1]=0 then [aml] else 0 end ) AS Expr1, Sum(case when [type1]=1 then [aml] else 0 end ) AS Expr2 From in_out WHERE (cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,date,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and cash_n = " & cash_c & " And stcode = " & stcode, db)
 
                 ' type1 = 0 goes to val20, on the val22 side. type1 = 1 goes to val14, on the
                 ' val15 side.
@@ -234,7 +234,7 @@ Partial Module Module1
 
                 rs1.Close()
 
-                rs1.Open(" select sum(value) as xs from dailyexp where (cast(convert(varchar,expdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,expdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and cash_n = " & ii & " And stcode = " & i, db)
+                rs1.Open(" select sum(value) as xs from dailyexp where (cast(convert(varchar,expdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)>'" & dfrom & " ' and cast(convert(varchar,expdate,101) + ' ' + isnull(convert(varchar,[time_],8),'00:00:00') as datetime)<='" & dto & "') and cash_n = " & cash_c & " And stcode = " & stcode, db)
 
                 rsv.Fields("val19").Value = Format(IIf(IsDBNull(rs1.Fields("xs").Value), 0, rs1.Fields("xs").Value), "0.00")
 
@@ -242,7 +242,7 @@ Partial Module Module1
 
                 '-------------------عجز وزياده جرديه-------------------
 
-                rs1.Open("select sum(aml) as xs from mor_les where ptype = " & ii & " and date ='" & dfrom & "' and stcode = " & i, db)
+                rs1.Open("select sum(aml) as xs from mor_les where ptype = " & cash_c & " and date ='" & dfrom & "' and stcode = " & stcode, db)
                 ' Stock-count differences come only from mor_les rows whose date equals the shift
                 ' start, and a null sum is treated as 0. A surplus goes to val9 and a shortage, as
                 ' its size, to val21.
@@ -281,8 +281,8 @@ Partial Module Module1
                 rsv.Fields("cocode").Value = xcocode
                 rsv.Fields("d_from").Value = dfrom
                 rsv.Fields("d_to").Value = dto
-                rsv.Fields("stcode").Value = i
-                rsv.Fields("cash_c").Value = ii
+                rsv.Fields("stcode").Value = stcode
+                rsv.Fields("cash_c").Value = cash_c
 
                 '------------------------------------
                 rsv.Fields("val1N").Value = "مبيعات آجلة"
@@ -352,7 +352,7 @@ skip:
 
                 ' One call per register, passing the list and the register code. Whatever the call
                 ' returns goes to write_log.
-                write_log(sendData.SendCashReptst(fieldsToSend, ii))
+                write_log(sendData.SendCashReptst(fieldsToSend, cash_c))
 
 
                 rssl.MoveNext()
